@@ -1,0 +1,1 @@
+<%@ Page Inherits="NETWebAdmin._defaultMain" AutoEventWireup="false" %>
