@@ -22,13 +22,10 @@ Public Class SiteTests
             Next
             File.WriteAllText(Path.Combine(Folder, "probe.aspx"), String.Join("|", From sName In {"ExpireLegacyBases", "MEWebAdminPath", "MEWebMailPath", "SessionTimeout", "ScriptTimeout", "SessionCookieName", "Initialised"} Select "<%= Application[""" & sName & """] %>"))
             Dim sRegistry As String = Path.Combine(Folder, "registry")
-            For Each sValue As String In values
-                Dim aValue() As String = sValue.Split("|"c)
-                Dim sKey As String = Path.Combine(sRegistry, "LocalMachine/software/mail enable/mail enable/services/webadmin", aValue(0).ToLowerInvariant)
+            For Each KeyValues In From sValue In values Let aValue = sValue.Split("|"c) Group aValue By sSubkey = aValue(0).ToLowerInvariant Into Group
+                Dim sKey As String = Path.Combine(sRegistry, "LocalMachine/software/mail enable/mail enable/services/webadmin", KeyValues.sSubkey)
                 Directory.CreateDirectory(sKey)
-                Dim sFile As String = Path.Combine(sKey, "values.xml")
-                Dim sOld As String = If(File.Exists(sFile), File.ReadAllText(sFile).Replace("</values>", ""), "<values>")
-                File.WriteAllText(sFile, sOld & "<value name=""" & aValue(1) & """ type=""string"">" & aValue(2) & "</value></values>")
+                File.WriteAllText(Path.Combine(sKey, "values.xml"), "<values>" & String.Concat(From aValue In KeyValues.Group Select "<value name=""" & aValue(1) & """ type=""string"">" & aValue(2) & "</value>") & "</values>")
             Next
             Dim Listener As New TcpListener(IPAddress.Loopback, 0)
             Listener.Start()
