@@ -157,8 +157,9 @@ Public Class [Global]
 
                         App.Response.StatusCode = 403
                         App.Response.StatusDescription = "Forbidden"
-                        ' Response.End aborts the rest of the request, so no page or later handler
-                        ' runs for a blocked file.
+                        ' CompleteRequest and Response.End end the request, so no page or later handler
+                        ' runs for a blocked file, even where the abort that End raises is caught.
+                        App.CompleteRequest()
                         App.Response.End()
 
                         DenySite = CStr(True)
@@ -196,7 +197,7 @@ Public Class [Global]
 
         If Not (App Is Nothing) Then
             ' Runs before the legacy base check, so a blocked request ends here.
-            DenyScripting(App, sURL, "/skins/")
+            DenyScripting(App, App.Context.Request.FilePath, "/skins/")
 
             Try
                 Dim iExpireLegacyBases As Integer = 0
@@ -219,6 +220,7 @@ Public Class [Global]
                         Case 2 ' block
                             App.Response.StatusCode = 403
                             App.Response.StatusDescription = "Forbidden"
+                            App.CompleteRequest()
                             App.Response.End()
                     End Select
                     ' If the condition is true then the response ouput is completed anyway

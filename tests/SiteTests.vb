@@ -96,7 +96,10 @@ Public Class SiteTests
     <Fact>
     Public Sub Skins_BlocksScripts()
         Using Web As New Site()
-            Assert.StartsWith("403 ", Web.Ask("/skins/a.aspx"))
+            Directory.CreateDirectory(Path.Combine(Web.Folder, "skins"))
+            File.WriteAllText(Path.Combine(Web.Folder, "skins/a.aspx"), "<%@ Page %>ran")
+            Assert.Equal("403  ", Web.Ask("/skins/a.aspx"))
+            Assert.Equal("403  ", Web.Ask("/skins/a.aspx/extra"))
         End Using
     End Sub
 
@@ -119,7 +122,9 @@ Public Class SiteTests
     <Fact>
     Public Sub Legacy_BlocksOnTwoAndPassesOnZero()
         Using Web As New Site("|Expire Legacy Bases|2")
-            Assert.StartsWith("403 ", Web.Ask("/hoodoo/lang/sys/a.aspx"))
+            Directory.CreateDirectory(Path.Combine(Web.Folder, "hoodoo/lang/sys"))
+            File.WriteAllText(Path.Combine(Web.Folder, "hoodoo/lang/sys/a.aspx"), "<%@ Page %>ran")
+            Assert.Equal("403  ", Web.Ask("/hoodoo/lang/sys/a.aspx"))
         End Using
         Using Web As New Site("|Expire Legacy Bases|0")
             Assert.StartsWith("404 ", Web.Ask("/hoodoo/lang/sys/a.aspx"))
