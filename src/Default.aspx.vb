@@ -52,10 +52,6 @@ Public Class _defaultMain
     End Sub
 
     Private Function GetHost() As String
-        Dim sHost As String
-
-        sHost = Request.ServerVariables("HTTP_HOST")
-
-        Return sHost
+        Return Request.ServerVariables("HTTP_HOST")
     End Function
 End Class
